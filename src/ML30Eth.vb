@@ -609,6 +609,8 @@ Public Class ML30Eth
                     sendRead = ManCommand.ReadFrame(sendPacketType, sendData, oBufferRead.Peek())
                     If sendRead <= 0 Then Exit Do
                     If sendData Is Nothing Then
+                        ' The bytes before the header are dropped, so the next ReadFrame reads the frame after them.
+                        oBufferRead.Read(sendRead)
                         oStats.RouteRemoveByteBeforeHeader += 1
                     Else
                         Dim oManCommand As New ManCommand
@@ -794,7 +796,7 @@ Public Class ML30Eth
 
             ' A mismatch is only logged. A missing ApplicationVersion attribute throws, and the
             ' outer handler returns Nothing.
-            If Not (oNode.Attributes.Item("ApplicationVersion").Value = GetAssemplyVersion()) Then
+            If Not (oNode.Attributes.ItemOf("ApplicationVersion").Value = GetAssemplyVersion()) Then
                 Log.Write("Differerence in parameter and assembly version.")
             End If
 
@@ -807,10 +809,10 @@ Public Class ML30Eth
                         oMessage = New Message
                         ' Only messages for the current Language are kept. A file with none for it
                         ' gives Nothing.
-                        If oNode.Attributes.Item("Language").Value = Setting.Language Then
+                        If oNode.Attributes.ItemOf("Language").Value = Setting.Language Then
                             ' A non-numeric Id throws and discards the whole list.
-                            oMessage.ID = CInt(oNode.Attributes.Item("Id").Value)
-                            oMessage.Value = oNode.Attributes.Item("Value").Value
+                            oMessage.ID = CInt(oNode.Attributes.ItemOf("Id").Value)
+                            oMessage.Value = oNode.Attributes.ItemOf("Value").Value
                             arrReturn.Add(oMessage)
 
                         End If
