@@ -595,9 +595,9 @@ Public Class ML30Eth
 
             ' Received data builds up here until whole frames can be read from it.
             Dim oBufferRead As BufferAllocated = New BufferAllocated(256)
-            Dim sendRead As Integer
-            Dim sendPacketType As ManCommand.ePacketType
-            Dim sendData As Byte() = Nothing
+            Dim iRead As Integer
+            Dim eType As ManCommand.ePacketType
+            Dim bFrameData As Byte() = Nothing
 
             'Loop until we got an Ok or Error response.
             While oClient.WaitData(Setting.ResponseTimeout)
@@ -606,17 +606,17 @@ Public Class ML30Eth
                 Do
                     ' A count of zero or less means no whole frame is buffered yet, so control
                     ' goes back to WaitData for more bytes.
-                    sendRead = ManCommand.ReadFrame(sendPacketType, sendData, oBufferRead.Peek())
-                    If sendRead <= 0 Then Exit Do
-                    If sendData Is Nothing Then
+                    iRead = ManCommand.ReadFrame(eType, bFrameData, oBufferRead.Peek())
+                    If iRead <= 0 Then Exit Do
+                    If bFrameData Is Nothing Then
                         ' The bytes before the header are dropped, so the next ReadFrame reads the frame after them.
-                        oBufferRead.Read(sendRead)
+                        oBufferRead.Read(iRead)
                         oStats.RouteRemoveByteBeforeHeader += 1
                     Else
                         Dim oManCommand As New ManCommand
                         ' Only the bytes of this frame are consumed. Any bytes after it stay in
                         ' the buffer for the next ReadFrame.
-                        oManCommand.PacketSet(oBufferRead.Read(sendRead))
+                        oManCommand.PacketSet(oBufferRead.Read(iRead))
 
                         ' Response from ML30
                         If oManCommand.PacketType = ManCommand.ePacketType.PACKET_TYPE_INCOMMING Then
