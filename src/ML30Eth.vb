@@ -227,8 +227,8 @@ Public Class ML30Eth
         Dim oClient As TCPClient
         Dim oResponseTemp As IMTMSResponse
         Dim oRegister As IMTMSResponse
-        Dim strPrim As String ' installation
-        Dim Bigstring As String  ' installation
+        Dim strAddress As String ' installation
+        Dim strStatus As String  ' installation
         Dim bConfirm As Boolean
 
         Try
@@ -335,16 +335,16 @@ Public Class ML30Eth
                     ' The primary prompt repeats until a valid address is entered. Declining a
                     ' retry aborts with nothing changed and Install.dat not written.
                     Do
-                        If GetIP(GetTextByEnum(eMessages.GetPrimaryIP), strPrim) Then
-                            Setting.Address = strPrim
+                        If GetIP(GetTextByEnum(eMessages.GetPrimaryIP), strAddress) Then
+                            Setting.Address = strAddress
                             Exit Do
                         Else
                             If Not GetConfirm(GetTextByEnum(eMessages.ParameterRetry)) Then Return MTMSResponse.Status_FAILED
                         End If
                     Loop
                     Do
-                        If GetIP(GetTextByEnum(eMessages.GetBackupIP), strPrim) Then
-                            Setting.BackupAddress = strPrim
+                        If GetIP(GetTextByEnum(eMessages.GetBackupIP), strAddress) Then
+                            Setting.BackupAddress = strAddress
                             Exit Do
                         Else
                             ' Declining here keeps the previous BackupAddress and still saves the
@@ -382,10 +382,10 @@ Public Class ML30Eth
                         strOnlineSecondary = GetTextByEnum(eMessages.NotConnected)
                     End If
 
-                    Bigstring = GetTextByEnum(eMessages.PrimaryTerminal) & " " & Setting.Address & " " & _
+                    strStatus = GetTextByEnum(eMessages.PrimaryTerminal) & " " & Setting.Address & " " & _
                                 GetTextByEnum(eMessages.State) & " " & strOnlinePrimary & vbCrLf & GetTextByEnum(eMessages.SecondaryTerminal) & " " & Setting.BackupAddress & " " & _
                                 GetTextByEnum(eMessages.State) & " " & strOnlineSecondary
-                    SetDisplayText(Bigstring)
+                    SetDisplayText(strStatus)
                     Return MTMSResponse.Status_OK
 
                 Case 5008 'Change Language
@@ -721,7 +721,7 @@ Public Class ML30Eth
         Try
             Log.Debug("LoadInstallationParameters")
             Dim bFileContent As Byte()
-            Dim bOffset As Integer
+            Dim iOffset As Integer
 
 
             If System.IO.File.Exists(Setting.ApplicationFolder & "Install.dat") AndAlso _
@@ -733,7 +733,7 @@ Public Class ML30Eth
                 ' More than 7 bytes holds the primary address. A file that is exactly 16 bytes
                 ' also holds the backup.
                 If oArray.Len > 7 Then
-                    IP = oArray.ValueLong(bOffset, True)
+                    IP = oArray.ValueLong(iOffset, True)
                     StrIP = Long2IP(IP)
                     ' An address that does not convert stops loading, and the backup is not read.
                     If StrIP = "" Then
@@ -744,7 +744,7 @@ Public Class ML30Eth
                 End If
 
                 If oArray.Len = 16 Then
-                    IP = oArray.ValueLong(bOffset, True)
+                    IP = oArray.ValueLong(iOffset, True)
                     StrIP = Long2IP(IP)
                     If StrIP = "" Then
                         Return False
