@@ -262,7 +262,7 @@ Public Class ML30Eth
                         ' switch to the backup happens without asking.
                         If Not Setting.GuiAppId = Nothing Then
                             '--- show dialog GUI
-                            RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(CInt(1)), oRegister)
+                            RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(1), oRegister)
                             If Not oRegister.Status = MTMSStatus.Status_OK Then
                                 Log.Write("Failed to show user interface")
                                 Return MTMSResponse.Status_FAILED
@@ -271,7 +271,7 @@ Public Class ML30Eth
                             ' CloseGui defaults to False, so the dialog opened above is left open
                             ' unless configured.
                             If Setting.CloseGui = True Then
-                                RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(CInt(2)), oRegister)
+                                RaiseEvent CommandRedirect(Setting.GuiAppId, ApplicationID, 0, New MTMSCommand(2), oRegister)
                             End If
 
                             ' On a decline bPrimary stays True, so the next routed command tries
@@ -303,7 +303,7 @@ Public Class ML30Eth
                     Select Case oCommand.Command
                         Case 5006 'CreateAccount 0006
                             ' redirect to ecr app
-                            RaiseEvent CommandRedirect(Setting.EcrAppId, ApplicationID, 0, New MTMSCommand(CInt(5009)), oResponseTemp)
+                            RaiseEvent CommandRedirect(Setting.EcrAppId, ApplicationID, 0, New MTMSCommand(5009), oResponseTemp)
 
                             'F1F1F10800000010 MTMS Command 08 Longhead
                             '00000010 connection id
@@ -438,7 +438,7 @@ Public Class ML30Eth
             Dim sTemp As String
             sTemp = DialogText(sDisplayText, Setting.MTMSID)
 
-            oCommand = New MTMSCommand(CInt(1004))
+            oCommand = New MTMSCommand(1004)
             oCommand.Data = MTMSTools.GeneralConvert.String2Bytes(sTemp)
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oRegister)
@@ -459,7 +459,7 @@ Public Class ML30Eth
 
             sTemp = DialogSelectList_YesNo(sDisplayText, Setting.MTMSID, 1, GetTextByEnum(eMessages.Yes), _
                                            2, GetTextByEnum(eMessages.No))
-            oCommand = New MTMSCommand(CInt(1002))
+            oCommand = New MTMSCommand(1002)
             oCommand.Data = GeneralConvert.String2Bytes(sTemp)
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oResponse)
@@ -497,7 +497,7 @@ Public Class ML30Eth
             Dim sTemp As String
             sTemp = DialogInput_YesNo(sDisplayText, 15, Setting.MTMSID, 1, GetTextByEnum(eMessages.[Continue]), _
                                       2, GetTextByEnum(eMessages.Cancel))
-            oCommand = New MTMSCommand(CInt(1001))
+            oCommand = New MTMSCommand(1001)
             oCommand.Data = GeneralConvert.String2Bytes(sTemp)
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oResponse)
