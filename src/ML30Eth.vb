@@ -435,11 +435,9 @@ Public Class ML30Eth
         Try
             Dim oCommand As MTMSCommand
             Dim oRegister As IMTMSResponse
-            Dim sTemp As String
-            sTemp = DialogText(sDisplayText, Setting.MTMSID)
 
             oCommand = New MTMSCommand(1004)
-            oCommand.Data = MTMSTools.GeneralConvert.String2Bytes(sTemp)
+            oCommand.Data = MTMSTools.GeneralConvert.String2Bytes(DialogText(sDisplayText, Setting.MTMSID))
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oRegister)
             If Not oRegister.Status = MTMSStatus.Status_OK Then
@@ -455,12 +453,10 @@ Public Class ML30Eth
             Dim oResponse As IMTMSResponse
             Dim oCommand As MTMSCommand
             Dim iSelection As Integer
-            Dim sTemp As String
 
-            sTemp = DialogSelectList_YesNo(sDisplayText, Setting.MTMSID, 1, GetTextByEnum(eMessages.Yes), _
-                                           2, GetTextByEnum(eMessages.No))
             oCommand = New MTMSCommand(1002)
-            oCommand.Data = GeneralConvert.String2Bytes(sTemp)
+            oCommand.Data = GeneralConvert.String2Bytes(DialogSelectList_YesNo(sDisplayText, Setting.MTMSID, 1, GetTextByEnum(eMessages.Yes), _
+                                                                               2, GetTextByEnum(eMessages.No)))
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oResponse)
             If Not oResponse.Status = MTMSStatus.Status_OK Then
@@ -494,11 +490,9 @@ Public Class ML30Eth
             Dim oCommand As MTMSCommand
             Dim iSelectionId As Integer
 
-            Dim sTemp As String
-            sTemp = DialogInput_YesNo(sDisplayText, 15, Setting.MTMSID, 1, GetTextByEnum(eMessages.[Continue]), _
-                                      2, GetTextByEnum(eMessages.Cancel))
             oCommand = New MTMSCommand(1001)
-            oCommand.Data = GeneralConvert.String2Bytes(sTemp)
+            oCommand.Data = GeneralConvert.String2Bytes(DialogInput_YesNo(sDisplayText, 15, Setting.MTMSID, 1, GetTextByEnum(eMessages.[Continue]), _
+                                                                          2, GetTextByEnum(eMessages.Cancel)))
 
             RaiseEvent CommandRedirect(Setting.GuiAppId, Setting.ApplicationID, 0, oCommand, oResponse)
             If Not oResponse.Status = MTMSStatus.Status_OK Then
@@ -838,12 +832,10 @@ Public Class ML30Eth
 
     Private Function GetAssemplyVersion() As String
         Try
-            Dim sTemp As String
             ' This takes the same three characters as the long name, and the dot is removed: "1.2"
             ' becomes "12". The result is compared with the ApplicationVersion attribute of
             ' Language.xml.
-            sTemp = Mid(System.Reflection.Assembly.GetExecutingAssembly().FullName, InStr(System.Reflection.Assembly.GetExecutingAssembly().FullName, "Version=") + 8, 3)
-            Return Replace(sTemp, ".", "")
+            Return Replace(Mid(System.Reflection.Assembly.GetExecutingAssembly().FullName, InStr(System.Reflection.Assembly.GetExecutingAssembly().FullName, "Version=") + 8, 3), ".", "")
         Catch
             Log.AppError("GetAssemplyVersion")
             Return ""
