@@ -17,7 +17,7 @@ Public Class ML30EthTests
     Private ReadOnly oGui As New OtherApplication With {.ApplicationID = 20001}
     Private ReadOnly oEcr As New OtherApplication With {.ApplicationID = 23555}
 
-#Region "Jobs"
+#Region "Start, settings and commands"
 
     <Fact>
     Public Sub StartLoadsLanguageAndInstallationAndStopRefusesCommands()
